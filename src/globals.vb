@@ -47,8 +47,8 @@ Module Globals
     ''' Entries without an explicit type are logged as Information.
     ''' </summary>
     Public Sub PrintLog(ByVal message As String, Optional ByVal eventmessage As System.Diagnostics.EventLogEntryType = EventLogEntryType.Information)
-
-
+        EVLog.Source = "EDKB20"
+        EVLog.WriteEntry(message, eventmessage)
     End Sub
 
 End Module
