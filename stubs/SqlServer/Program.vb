@@ -9,7 +9,6 @@
 '   its type prefix (@ijournalnr: journalnr); an output parameter gets that column of the inserted
 '   row, @iErrorCode 0.
 ' The file is read at start where it exists and written after each change.
-Imports System.Linq
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
