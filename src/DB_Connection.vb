@@ -15,8 +15,7 @@ Public Class DB_Connection
             oread.Close()
             conn_edoka.sConnectionString = sConnectionString_edoka
         Catch ex As Exception
-
-
+            write_log("edokaconn.cfg nicht gelesen: " & ex.Message)
         End Try
 
     End Sub

@@ -59,8 +59,8 @@ Module Module1
                 If UCase(My.Settings.Use_Modified_Date) = "TRUE" And modified < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delet = True
 
                 If to_delet = True Then
-                    ' The XML is only read for files that are old enough. Errors from reading it
-                    ' or from Check_File are not caught here.
+                    ' The XML is only read for files that are old enough. An error from reading it
+                    ' or from Check_File keeps the file and makes the job end with errors.
                     If all_documents_in_edoka(fileName) Then
 
                         Try
@@ -69,8 +69,10 @@ Module Module1
                             End If
 
                             write_log("Datei gelöscht:" & fileName)
+                            Counter_Correct += 1
                         Catch ex As Exception
                             write_log("Datei nicht gelöscht:" & fileName & "  " & ex.Message)
+                            JobReturn = 1
                         End Try
                         ' Related items share the part before the first underscore. For
                         ' "12345_a.xml" these are the files "12345_*.*" and the folder "12345". A
@@ -90,6 +92,7 @@ Module Module1
                                 write_log("Datei gelöscht:" & di.FullName)
                             Catch ex As Exception
                                 write_log("Datei nicht gelöscht:" & di.FullName & "  " & ex.Message)
+                                JobReturn = 1
                             End Try
                         Next
 
@@ -121,14 +124,20 @@ Module Module1
 
         all_documents_in_edoka = True
         Dim dt_Workdaten As New DataSet
-        dt_Workdaten.ReadXml(filename)
+        Try
+            dt_Workdaten.ReadXml(filename)
 
-        For Each daten_til As DataRow In dt_Workdaten.Tables(0).Rows
-            If db.Check_File(daten_til("Dokumentid")) = False Then
-                all_documents_in_edoka = False
-            End If
+            For Each daten_til As DataRow In dt_Workdaten.Tables(0).Rows
+                If db.Check_File(daten_til("Dokumentid")) = False Then
+                    all_documents_in_edoka = False
+                End If
 
-        Next
+            Next
+        Catch ex As Exception
+            write_log("Datei nicht geprüft:" & filename & "  " & ex.Message)
+            JobReturn = 1
+            all_documents_in_edoka = False
+        End Try
 
 
     End Function

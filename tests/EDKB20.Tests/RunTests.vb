@@ -64,6 +64,9 @@ Public Class RunTests
         Dim incomplete = ExchangeFile("222", "D1", "D9")
         File.WriteAllText(Edkb09 & "222_beilage.pdf", "")
         File.WriteAllText(Edkb09 & "1111_beilage.pdf", "")
+        Dim unreadable = ExchangeFile("333", "D1")
+        File.WriteAllText(unreadable, "<EDKB09><Dokument>")
+        File.SetLastWriteTime(unreadable, Now.AddDays(-40))
 
         RunEdkb20()
 
@@ -73,16 +76,18 @@ Public Class RunTests
         Assert.True(File.Exists(incomplete))
         Assert.True(File.Exists(Edkb09 & "222_beilage.pdf"))
         Assert.True(File.Exists(Edkb09 & "1111_beilage.pdf"))
+        Assert.True(File.Exists(unreadable))
         Dim log = File.ReadAllText(LogFile)
         Assert.Contains("Start EDKB20", log)
         Assert.Contains("Datei gelöscht:" & complete, log)
         Assert.Contains("Datei gelöscht:" & Edkb09 & "111_beilage.pdf", log)
         Assert.Contains("Directory gelöscht: " & Edkb09 & "111", log)
         Assert.Contains("Nicht alle Dokumente in EDOKA - keine Löschung durchgeführt: " & incomplete, log)
+        Assert.Contains("Datei nicht geprüft:" & unreadable, log)
         Assert.Contains("EDKB20 Ende", log)
         Dim mail = Server.Table("mail").Rows.Cast(Of DataRow).Single()
         Assert.Equal("betrieb@edoka.test", mail("recipients"))
-        Assert.Contains("Jobreturn: 0", CStr(mail("body")))
+        Assert.Contains("Jobreturn: 1" & vbCrLf & "Anzahl korrekt verarbeitet: 1", CStr(mail("body")))
     End Sub
 
     <Fact>
@@ -91,6 +96,7 @@ Public Class RunTests
 
         RunEdkb20("DebugMode=TRUE")
         Assert.True(File.Exists(old))
+        Assert.Contains("Jobreturn: 0", CStr(Server.Table("mail").Rows(0)("body")))
         Assert.Contains("Datei gelöscht:" & old, File.ReadAllText(LogFile))
 
         File.Delete(LogFile)
