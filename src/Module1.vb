@@ -50,15 +50,15 @@ Module Module1
                 Dim Datum_Create As DateTime = File.GetCreationTime(fileName)
                 Dim modified As DateTime = File.GetLastWriteTime(fileName)
 
-                Dim to_delet As Boolean = False
+                Dim to_delete As Boolean = False
 
                 ' Either date rule can select a file; with both off, nothing is deleted. Example:
                 ' with aelter_als = 30, a file qualifies when its date is before now minus 30
                 ' days. Because And evaluates both sides, CDbl runs even when the flag is off.
-                If UCase(My.Settings.Use_Create_Date) = "TRUE" And Datum_Create < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delet = True
-                If UCase(My.Settings.Use_Modified_Date) = "TRUE" And modified < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delet = True
+                If UCase(My.Settings.Use_Create_Date) = "TRUE" And Datum_Create < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delete = True
+                If UCase(My.Settings.Use_Modified_Date) = "TRUE" And modified < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delete = True
 
-                If to_delet = True Then
+                If to_delete = True Then
                     ' The XML is only read for files that are old enough. An error from reading it
                     ' or from Check_File keeps the file and makes the job end with errors.
                     If all_documents_in_edoka(fileName) Then
@@ -77,21 +77,21 @@ Module Module1
                         ' Related items share the part before the first underscore. For
                         ' "12345_a.xml" these are the files "12345_*.*" and the folder "12345". A
                         ' name without an underscore yields the whole file name.
-                        Dim filenameNoExt As String = Path.GetFileName(fileName)
-                        Dim stringarray As String() = filenameNoExt.Split("_"c)
+                        Dim fileNameOnly As String = Path.GetFileName(fileName)
+                        Dim stringarray As String() = fileNameOnly.Split("_"c)
 
-                        Dim dirs_ As DirectoryInfo = New DirectoryInfo(My.Settings.Path_to_EDKB09)
-                        Dim di_array As FileInfo() = dirs_.GetFiles(CType(stringarray(0).ToString & "_*.*", String))
-                        Dim di As FileInfo
+                        Dim dir_EDKB09 As DirectoryInfo = New DirectoryInfo(My.Settings.Path_to_EDKB09)
+                        Dim fi_array As FileInfo() = dir_EDKB09.GetFiles(CType(stringarray(0).ToString & "_*.*", String))
+                        Dim fi As FileInfo
 
-                        For Each di In di_array
+                        For Each fi In fi_array
                             Try
                                 If testmode = False Then
-                                    File.Delete(di.FullName)
+                                    File.Delete(fi.FullName)
                                 End If
-                                write_log("Datei gelöscht:" & di.FullName)
+                                write_log("Datei gelöscht:" & fi.FullName)
                             Catch ex As Exception
-                                write_log("Datei nicht gelöscht:" & di.FullName & "  " & ex.Message)
+                                write_log("Datei nicht gelöscht:" & fi.FullName & "  " & ex.Message)
                                 JobReturn = 1
                             End Try
                         Next
@@ -123,12 +123,12 @@ Module Module1
     Function all_documents_in_edoka(ByVal filename As String) As Boolean
 
         all_documents_in_edoka = True
-        Dim dt_Workdaten As New DataSet
+        Dim ds_Workdaten As New DataSet
         Try
-            dt_Workdaten.ReadXml(filename)
+            ds_Workdaten.ReadXml(filename)
 
-            For Each daten_til As DataRow In dt_Workdaten.Tables(0).Rows
-                If db.Check_File(daten_til("Dokumentid")) = False Then
+            For Each daten_row As DataRow In ds_Workdaten.Tables(0).Rows
+                If db.Check_File(daten_row("Dokumentid")) = False Then
                     all_documents_in_edoka = False
                 End If
 
