@@ -11,7 +11,6 @@ Public Class DB_Connection
         Try
             oread = File.OpenText(appPath & "edokaconn.cfg")
             sConnectionString_edoka = oread.ReadLine
-            sConnectionString_edoka = sConnectionString_edoka
             oread.Close()
             conn_edoka.sConnectionString = sConnectionString_edoka
         Catch ex As Exception

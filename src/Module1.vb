@@ -54,9 +54,9 @@ Module Module1
 
                 ' Either date rule can select a file; with both off, nothing is deleted. Example:
                 ' with aelter_als = 30, a file qualifies when its date is before now minus 30
-                ' days. Because And evaluates both sides, CDbl runs even when the flag is off.
-                If UCase(My.Settings.Use_Create_Date) = "TRUE" And Datum_Create < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delete = True
-                If UCase(My.Settings.Use_Modified_Date) = "TRUE" And modified < DateAdd(DateInterval.Day, CDbl(My.Settings.aelter_als) * -1, Now) Then to_delete = True
+                ' days.
+                If UCase(My.Settings.Use_Create_Date) = "TRUE" And Datum_Create < DateAdd(DateInterval.Day, My.Settings.aelter_als * -1, Now) Then to_delete = True
+                If UCase(My.Settings.Use_Modified_Date) = "TRUE" And modified < DateAdd(DateInterval.Day, My.Settings.aelter_als * -1, Now) Then to_delete = True
 
                 If to_delete = True Then
                     ' The XML is only read for files that are old enough. An error from reading it
@@ -81,7 +81,7 @@ Module Module1
                         Dim stringarray As String() = fileNameOnly.Split("_"c)
 
                         Dim dir_EDKB09 As DirectoryInfo = New DirectoryInfo(My.Settings.Path_to_EDKB09)
-                        Dim fi_array As FileInfo() = dir_EDKB09.GetFiles(CType(stringarray(0).ToString & "_*.*", String))
+                        Dim fi_array As FileInfo() = dir_EDKB09.GetFiles(stringarray(0) & "_*.*")
                         Dim fi As FileInfo
 
                         For Each fi In fi_array
@@ -148,7 +148,7 @@ Module Module1
             ' The log uses the fixed file number 1. WriteLine puts the text in quotes, and only
             ' the date is written, without the time.
             FileOpen(1, My.Settings.LogFile, OpenMode.Append)
-            WriteLine(1, CStr(Now.ToShortDateString() + " : " + s))
+            WriteLine(1, Now.ToShortDateString() + " : " + s)
             FileClose(1)
         End If
 
