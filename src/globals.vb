@@ -46,9 +46,9 @@ Module Globals
     ''' <summary>
     ''' Entries without an explicit type are logged as Information.
     ''' </summary>
-    Public Sub PrintLog(ByVal message As String, Optional ByVal eventmessage As System.Diagnostics.EventLogEntryType = EventLogEntryType.Information)
+    Public Sub PrintLog(ByVal message As String, Optional ByVal LogEntryType As System.Diagnostics.EventLogEntryType = EventLogEntryType.Information)
         EVLog.Source = "EDKB20"
-        EVLog.WriteEntry(message, eventmessage)
+        EVLog.WriteEntry(message, LogEntryType)
     End Sub
 
 End Module
