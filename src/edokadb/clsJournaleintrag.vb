@@ -63,7 +63,7 @@ Public Class clsJournaleintrag : Inherits clsDBInteractionBase
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
             Else
-                ' only assign a transactio if the created object is part of a composite one
+                ' only assign a transaction if the created object is part of a composite one
                 If m_cpMainConnectionProvider.bIsTransactionPending Then
                     myCommand.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                 End If
@@ -133,7 +133,7 @@ Public Class clsJournaleintrag : Inherits clsDBInteractionBase
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
             Else
-                ' only assign a transactio if the created object is part of a composite one
+                ' only assign a transaction if the created object is part of a composite one
                 If m_cpMainConnectionProvider.bIsTransactionPending Then
                     myCommand.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                 End If
@@ -183,7 +183,7 @@ Public Class clsJournaleintrag : Inherits clsDBInteractionBase
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
             Else
-                ' only assign a transactio if the created object is part of a composite one
+                ' only assign a transaction if the created object is part of a composite one
                 If m_cpMainConnectionProvider.bIsTransactionPending Then
                     myCommand.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                 End If
@@ -236,7 +236,7 @@ Public Class clsJournaleintrag : Inherits clsDBInteractionBase
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
             Else
-                ' only assign a transactio if the created object is part of a composite one
+                ' only assign a transaction if the created object is part of a composite one
                 If m_cpMainConnectionProvider.bIsTransactionPending Then
                     myCommand.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                 End If
@@ -309,7 +309,7 @@ Public Class clsJournaleintrag : Inherits clsDBInteractionBase
             If m_bMainConnectionIsCreatedLocal Then
                 m_scoMainConnection.Open()
             Else
-                ' only assign a transactio if the created object is part of a composite one
+                ' only assign a transaction if the created object is part of a composite one
                 If m_cpMainConnectionProvider.bIsTransactionPending Then
                     myCommand.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                 End If
